@@ -8,14 +8,14 @@ Partial Public Class Main
     ''' Closes the clients set up in Main_Load. Each one disconnects before Uninitialize, so the
     ''' session is closed while its library is still initialized.
     ''' </summary>
-    Private Sub Main_FormClosed(sender As Object, e As FormClosedEventArgs)
+    Private Sub Main_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         FirmwareFtp.ftpClient.Disconnect()
         FirmwareFtp.ftpClient.Uninitialize()
         service.sockClient.Disconnect()
         service.sockClient.Uninitialize()
     End Sub
 
-    Private Sub Main_Load(sender As Object, e As EventArgs)
+    Private Sub Main_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
 
         ' Buttons stay disabled and text boxes empty until the code that runs later changes them.
@@ -38,6 +38,7 @@ Partial Public Class Main
         ' Both clients are initialized before USB_Connect, and Main_FormClosed releases them.
         FirmwareFtp.ftpClient.Initialize("YOUR_SOCKETTOOLS_LICENSE_KEY")
         service.sockClient.Initialize("YOUR_SOCKETTOOLS_LICENSE_KEY")
+        BootloaderClient = New HIDBootLib.Class1
 
         USB_Connect()
 

@@ -30,11 +30,10 @@ Partial Public Class Main
             ' on it. Outgoing writes set the same byte.
             num_report = HidDevice.BufferIn(35)
             If num_report = 1 Then
+                HidDevice.buffercheck = 1
                 For ctr = 0 To 35
                     If HidDevice.BufferIn(ctr) <> HidDevice.BufferOut(ctr) Then HidDevice.buffercheck = 2 ' set error value if the data is not echoed properly
                 Next
-
-                HidDevice.buffercheck = 1
             End If
 
             If num_report = 2 Then 'extended data package
@@ -262,7 +261,7 @@ Partial Public Class Main
 
 #Region "Button Clicks"
 
-    Private Sub Button_SFT_Update_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_SFT_Update_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_SFT_Update.Click
         Button_SFT_Cancel.Hide()
         Button_SFT_Update.Hide()
         Button_SFT_Ok.Hide()
@@ -285,7 +284,7 @@ Partial Public Class Main
         HidDevice.update_ready = True
     End Sub
 
-    Private Sub Button_Grain_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_Grain_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Grain.Click
 
         Dim mbox As String
         Dim ret As String
@@ -394,7 +393,7 @@ Partial Public Class Main
 
 #Region "Set Options functions"
 
-    Private Sub Button_Name_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_Name_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Name.Click
         Dim ret As Boolean
         Dim num As UInteger
         Dim temp As Integer
@@ -520,8 +519,8 @@ Partial Public Class Main
         ' the info report to know when the list is complete.
         UsbDiagnostics.get_info()
         UsbDiagnostics.get_grains()
-        grain.load_grain_order()
-        grain.load_enabled_grains()
+        load_grain_order()
+        load_enabled_grains()
         UsbDiagnostics.enable_diag()
         Personal_tab.Parent = TabControl
         Grain_tab.Parent = TabControl
@@ -537,7 +536,7 @@ Partial Public Class Main
 
 #Region "Tab Page and Clicks"
 
-    Private Sub TabControl_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub TabControl_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TabControl.SelectedIndexChanged
         ' While disconnected, any tab other than Connect bounces back to Connect.
         If HidDevice.Connected = False Then
             If TabControl.SelectedTab Is Connect_tab Then
@@ -588,21 +587,21 @@ Partial Public Class Main
 
 #Region "CHK_GRN_Updates Tab Page"
 
-    Private Sub Timer_Grain_Check_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Timer_Grain_Check_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer_Grain_Check.Tick
         ' Each tick adds one dot and one count. The check loops exit once the count reaches 7.
         Label_Grain_Checking.Text = Label_Grain_Checking.Text + "."
         HidDevice.ftp_timeout = (HidDevice.ftp_timeout + 1)
     End Sub
 
-    Private Sub Button_Grain_Ok_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_Grain_Ok_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Grain_Ok.Click
         updates.Startup_Grain_Updates()
     End Sub
 
-    Private Sub Button_Grain_No_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_Grain_No_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Grain_No.Click
         updates.Startup_Grain_Updates()
     End Sub
 
-    Private Sub Button_Grain_Yes_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_Grain_Yes_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Grain_Yes.Click
         GroupBox_Grain_information.Hide()
         GroupBox_Grain_Warning.Show()
 
@@ -611,11 +610,11 @@ Partial Public Class Main
 #End Region
 
 #Region "Grain Warning"
-    Private Sub Button_Grain_Warn_Cancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_Grain_Warn_Cancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Grain_Warn_Cancel.Click
         updates.Startup_Grain_Updates()
     End Sub
 
-    Private Sub Button_Grain_Warn_Ok_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_Grain_Warn_Ok_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Grain_Warn_Ok.Click
         GroupBox_Grain_Warning.Hide()
         GroupBox_Grain_Update.Show()
         Button_grain_update.Show()
@@ -630,11 +629,11 @@ Partial Public Class Main
 #End Region
 
 #Region "Grain Update"
-    Private Sub Button_Grain_update_cancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_Grain_update_cancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Grain_update_cancel.Click
         updates.Startup_Grain_Updates()
     End Sub
 
-    Private Sub Button_grain_update_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_grain_update_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_grain_update.Click
 
         Label_grain_Status.Text = "Updating!"
         updates.Write_to_EEprom()
@@ -646,12 +645,12 @@ Partial Public Class Main
         ' The grid is cleared first because each grain report appends a row.
         DataGridView_Grain.Rows.Clear()
         UsbDiagnostics.get_grains()
-        grain.load_grain_order()
-        grain.load_enabled_grains()
+        load_grain_order()
+        load_enabled_grains()
         FirmwareFtp.Delete_Update(HidDevice.grain_update_filename)
     End Sub
 
-    Private Sub Button_Grain_Update_Ok_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_Grain_Update_Ok_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_grain_update_ok.Click
         updates.Startup_Grain_Updates()
     End Sub
 
@@ -662,7 +661,7 @@ Partial Public Class Main
 #End Region
 
 #Region "Software Update"
-    Private Sub Button_CHK_Soft_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_CHK_Soft_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_CHK_Soft.Click
 
         Dim mbox As String
         Dim ret As String
@@ -721,7 +720,7 @@ Partial Public Class Main
                 ' Only testers whose software version byte is below 12 run grain.update_eeprom
                 ' before the software update.
                 If Val(HidDevice.current_software_version) < 12 Then
-                    grain.update_eeprom()
+                    update_eeprom()
                 End If
             End If
             If ret = 7 Then 'no selected
@@ -742,33 +741,33 @@ Partial Public Class Main
         End If
     End Sub
 
-    Private Sub Button_Soft_Ok_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_Soft_Ok_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Soft_Ok.Click
         updates.Startup_Software_Updates()
     End Sub
 
-    Private Sub Timer_Software_Check_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Timer_Software_Check_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer_Software_Check.Tick
         Label_Soft_checking.Text = Label_Soft_checking.Text + "."
         HidDevice.ftp_timeout = (HidDevice.ftp_timeout + 1)
     End Sub
 
-    Private Sub Button_Soft_Yes_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_Soft_Yes_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Soft_Yes.Click
         GroupBox_Soft_Update.Show()
         GroupBox_Soft_information.Hide()
 
 
     End Sub
 
-    Private Sub Button_Soft_No_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_Soft_No_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Soft_No.Click
         updates.Startup_Software_Updates()
     End Sub
 #End Region
 
 #Region "Software Update process"
-    Private Sub Button_SFT_Cancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_SFT_Cancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_SFT_Cancel.Click
         updates.Startup_Software_Updates()
     End Sub
 
-    Private Sub Button_SFT_Ok_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_SFT_Ok_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_SFT_Ok.Click
         ' tab_lock must be 1 before Connect_tab is selected, or the tab handler would force the
         ' software tab back.
         HidDevice.tab_lock = 1
@@ -781,7 +780,7 @@ Partial Public Class Main
         FirmwareFtp.Delete_Update(HidDevice.software_update_filename)
         TabControl.SelectedTab = Connect_tab
     End Sub
-    Private Sub Timer_update_timeout_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Timer_update_timeout_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer_update_timeout.Tick
         Dim status As String
         ' Progress is driven by the exact text of Label_Soft_Status. Each string below must match
         ' what is written to that label.
@@ -852,30 +851,30 @@ Partial Public Class Main
 #End Region
 
 #Region "Textbox Click and clears"
-    Private Sub TextBox_Last_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub TextBox_Last_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBox_Last.Click
         Label_personal_status.Text = ""
     End Sub
 
-    Private Sub TextBox_Last_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub TextBox_Last_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBox_Last.DoubleClick
         Label_personal_status.Text = ""
     End Sub
 
-    Private Sub TextBox_First_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub TextBox_First_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBox_First.Click
         Label_personal_status.Text = ""
     End Sub
 
-    Private Sub TextBox_First_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub TextBox_First_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBox_First.DoubleClick
         Label_personal_status.Text = ""
     End Sub
 
-    Private Sub Button_name_clear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_name_clear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_name_clear.Click
         TextBox_Last.Clear()
         TextBox_First.Clear()
     End Sub
 #End Region
 
 #Region "Software button re-try click"
-    Private Sub Button_Soft_Retry_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button_Soft_Retry_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_SFT_Retry.Click
         ' Setting the label back to "Device is ready!" makes the next tick start again from
         ' LoadFile.
         Label_Soft_Status.Text = "Device is ready!"
