@@ -158,11 +158,9 @@ Module Harness
             Do Until Directory.Exists(Path.Combine(dir, "stubs", "ftp"))
                 dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
             Loop
-            ftpServer = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -p " & FtpPort & " -d " & Path.Combine(dir, "stubs", "ftp")) With {.UseShellExecute = False, .RedirectStandardError = True})
-            AddHandler ftpServer.ErrorDataReceived, Sub(s, e)
-                                                    End Sub
-            ftpServer.BeginErrorReadLine()
-            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub(s, e) ftpServer.Kill()
+            ' The server ends when this process does: its shell waits on our end of stdin.
+            Dim command As String = "/usr/bin/python3 -m pyftpdlib -p " & FtpPort & " -d '" & Path.Combine(dir, "stubs", "ftp") & "' >/dev/null 2>&1 & read line; kill $!"
+            ftpServer = Process.Start(New ProcessStartInfo("/bin/sh", "-c """ & command & """") With {.UseShellExecute = False, .RedirectStandardInput = True})
             Dim until As DateTime = DateTime.Now.AddSeconds(20)
             Do
                 Try
