@@ -70,12 +70,13 @@ Public Class SocketWrench
         End Try
     End Function
 
-    ''' <summary>Takes up to length bytes of what has arrived.</summary>
+    ''' <summary>Takes up to length bytes of what has arrived; OnRead comes again while more waits.</summary>
     Public Function Read(ByVal buffer As Byte(), ByVal length As Integer) As Integer
         SyncLock pending
             Dim count As Integer = Math.Min(length, pending.Count)
             pending.CopyTo(0, buffer, 0, count)
             pending.RemoveRange(0, count)
+            If pending.Count > 0 Then Raise(Sub() RaiseEvent OnRead(Me, EventArgs.Empty))
             Return count
         End SyncLock
     End Function

@@ -1,0 +1,70 @@
+Imports System.IO
+Imports Xunit
+Imports MTPRO_PLUS
+
+Public Class SoftwareUpdateTests
+
+    ''' <summary>Newer software found and accepted; returns the statuses the update box shows.</summary>
+    Private Function ReadySoftwareUpdate(ByVal form As Main) As List(Of String)
+        UseUpdateServer()
+        Answer("SOFTWARE UPDATES", "Yes")
+        form.TabControl.SelectedTab = form.Software_tab
+        form.Button_CHK_Soft.PerformClick()
+        Assert.True(form.GroupBox_Soft_Update.Visible)
+        Dim statuses As New List(Of String)
+        AddHandler form.Label_Soft_Status.TextChanged, Sub(s, e) statuses.Add(form.Label_Soft_Status.Text)
+        Return statuses
+    End Function
+
+    <Fact>
+    Sub UpdateRunsThroughTheBootloaderAndTheTesterComesBackWithIt()
+        Run(Sub()
+                Dim dir As String = NewTester()
+                Dim form As Main = OpenForm()
+                Try
+                    Dim statuses As List(Of String) = ReadySoftwareUpdate(form)
+                    form.Button_SFT_Update.PerformClick()
+                    WaitFor(Function() form.Button_SFT_Ok.Visible, "the update to complete", 30)
+                    Assert.Equal({"Device is ready!", "Software update loaded successfully!", "Updating software!", "Software update complete!"}, statuses.Distinct())
+                    Assert.Equal(4, form.ProgressBar_Soft_update.Value)
+                    Assert.Equal(File.ReadAllLines(HidDevice.software_update_filename), File.ReadAllLines(Path.Combine(dir, "firmware.hex")))
+
+                    form.Button_SFT_Ok.PerformClick()
+                    Assert.Same(form.Connect_tab, form.TabControl.SelectedTab)
+                    WaitFor(Function() form.TextBox_Software_Current.Text = "300.13", "the tester to come back", 30)
+                    Assert.Equal("Device Connected!", form.TextBox_USB.Text)
+                    Assert.Equal(6, Tabs(form).Length)
+                    Assert.False(File.Exists(HidDevice.software_update_filename))
+                Finally
+                    CloseForm()
+                End Try
+            End Sub)
+    End Sub
+
+    <Fact>
+    Sub ACorruptFileFailsAndRetryStartsAgainFromLoading()
+        Run(Sub()
+                Dim dir As String = NewTester()
+                Dim form As Main = OpenForm()
+                Try
+                    Dim statuses As List(Of String) = ReadySoftwareUpdate(form)
+                    Dim good As String() = File.ReadAllLines(HidDevice.software_update_filename)
+                    File.WriteAllLines(HidDevice.software_update_filename, {good(0).Substring(0, good(0).Length - 2) & "00", good.Last()})
+                    form.Button_SFT_Update.PerformClick()
+                    WaitFor(Function() form.Button_SFT_Retry.Visible, "the update to fail", 30)
+                    Assert.Equal("Software update failed!", form.Label_Soft_Status.Text)
+                    Assert.Equal(0, form.ProgressBar_Soft_update.Value)
+                    Assert.False(File.Exists(Path.Combine(dir, "firmware.hex")))
+
+                    File.WriteAllLines(HidDevice.software_update_filename, good)
+                    statuses.Clear()
+                    form.Button_SFT_Retry.PerformClick()
+                    WaitFor(Function() form.Button_SFT_Ok.Visible, "the update to complete", 30)
+                    Assert.Equal({"Device is ready!", "Software update loaded successfully!", "Updating software!", "Software update complete!"}, statuses.Distinct())
+                Finally
+                    CloseForm()
+                End Try
+            End Sub)
+    End Sub
+
+End Class
