@@ -55,7 +55,7 @@ Module grain
         disable_diag()
         Array.Clear(BufferOut, 0, GRAIN_ORDER_LENGTH)
         For Each row As DataGridViewRow In Main.DataGridView_Grain.Rows
-            If row.Cells(0).Value IsNot Nothing AndAlso CBool(row.Cells(0).Value) And x < GRAIN_ORDER_LENGTH Then
+            If row.Cells(0).Value IsNot Nothing AndAlso CBool(row.Cells(0).Value) AndAlso x < GRAIN_ORDER_LENGTH Then
                 BufferOut(x) = CByte(row.Cells(1).Value)
                 x = x + 1
             End If

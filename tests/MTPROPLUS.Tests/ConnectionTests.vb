@@ -8,10 +8,8 @@ Public Class ConnectionTests
 
     <Fact>
     Sub StartPluggedInShowsTheTester()
-        Run(Sub()
-                NewTester()
-                Dim form As Main = OpenForm()
-                Try
+        NewTester()
+        RunForm(Sub(form)
                     Assert.Equal("Device Connected!", form.TextBox_USB.Text)
                     Assert.Contains("CONNECTION STATUS: Device Connected!", Boxes)
                     Assert.Equal({"Connect_tab", "Personal_tab", "Grain_tab", "Software_tab", "Graindata_tab", "Diag_tab"}, Tabs(form))
@@ -19,18 +17,13 @@ Public Class ConnectionTests
                     Assert.Equal("300.5", form.TextBox_Grain_Current.Text)
                     Assert.Equal("4321", form.TextBox_Serial.Text)
                     Assert.Equal("3/14/2024", form.TextBox_Date.Text)
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub StartUnpluggedWaitsThenFollowsTheCable()
-        Run(Sub()
-                Dim dir As String = NewTester(plugged:=False)
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester(plugged:=False)
+        RunForm(Sub(form)
                     Assert.Equal("Waiting for Device!", form.TextBox_USB.Text)
                     Assert.Equal({"Connect_tab"}, Tabs(form))
                     Assert.Empty(Boxes)
@@ -47,21 +40,16 @@ Public Class ConnectionTests
                     Assert.Equal("", form.TextBox_Serial.Text)
                     Assert.Equal(0, form.DataGridView_Grain.Rows.Count)
                     WaitFor(Function() Boxes.Contains("CONNECTION STATUS: Device Disconnected!"), "the removal message")
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub PersonalizeReadsWritesAndClearsTheName()
-        Run(Sub()
-                Dim dir As String = NewTester()
-                Dim stored As Byte() = Tester.DefaultEeprom()
-                Text.Encoding.ASCII.GetBytes("JOHN            DOE             ").CopyTo(stored, 0)
-                File.WriteAllBytes(Path.Combine(dir, "eeprom.bin"), stored)
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester()
+        Dim stored As Byte() = Tester.DefaultEeprom()
+        Text.Encoding.ASCII.GetBytes("JOHN            DOE             ").CopyTo(stored, 0)
+        File.WriteAllBytes(Path.Combine(dir, "eeprom.bin"), stored)
+        RunForm(Sub(form)
                     Assert.Equal("JOHN", form.TextBox_First.Text.Trim())
                     Assert.Equal("DOE", form.TextBox_Last.Text.Trim())
 
@@ -80,35 +68,25 @@ Public Class ConnectionTests
                     form.Label_personal_status.Text = "Saved"
                     GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form.TextBox_Last, {EventArgs.Empty})
                     Assert.Equal("", form.Label_personal_status.Text)
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub GrainListIsSortedByNameWithoutTheBlankSlot()
-        Run(Sub()
-                NewTester()
-                Dim form As Main = OpenForm()
-                Try
+        NewTester()
+        RunForm(Sub(form)
                     Assert.Equal({"4 BARLEY False", "1 CORN True", "6 OATS True", "3 SOYBEANS True", "2 WHEAT True"}, GrainRows(form))
                     ' Slot 1: scale 560, high (300 - 50) / 10 = 25, percentage 15.5.
                     Dim corn As DataGridViewRow = form.DataGridView_Grain.Rows(1)
                     Assert.Equal({"560", "25", "15.5%"}, {corn.Cells(3).Value, corn.Cells(4).Value, corn.Cells(5).Value})
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub DiagnosticsShowTheReadingsAndTheKeysHeld()
-        Run(Sub()
-                Dim dir As String = NewTester()
-                File.WriteAllText(Path.Combine(dir, "keys"), "010001")
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester()
+        File.WriteAllText(Path.Combine(dir, "keys"), "010001")
+        RunForm(Sub(form)
                     form.TabControl.SelectedTab = form.Diag_tab
                     WaitFor(Function() form.TextBox_Cell.Text <> "", "a diagnostic report")
                     Assert.Equal({"1830", "12", "2045", "25.1C", "92%", "87%"},
@@ -120,18 +98,13 @@ Public Class ConnectionTests
 
                     File.WriteAllText(Path.Combine(dir, "keys"), "000000")
                     WaitFor(Function() Not form.PictureBox_Right.Visible, "the key to be released")
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub TabsBounceToConnectionWhileUnpluggedAndStayPinnedDuringAnUpdate()
-        Run(Sub()
-                Dim dir As String = NewTester()
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester()
+        RunForm(Sub(form)
                     ' An update flow pins its tab while the tester is connected.
                     HidDevice.tab_lock = 2
                     form.TabControl.SelectedTab = form.Personal_tab
@@ -145,10 +118,7 @@ Public Class ConnectionTests
                         form.TabControl.SelectedTab = page
                         Assert.Same(form.Connect_tab, form.TabControl.SelectedTab)
                     Next
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
 End Class

@@ -18,53 +18,38 @@ Public Class GrainTests
 
     <Fact>
     Sub SaveChangesStoresTheSelectionAndReloadsIt()
-        Run(Sub()
-                Dim dir As String = NewTester()
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester()
+        RunForm(Sub(form)
                     ChangeSelection(form)
                     form.Button21.PerformClick()
                     Assert.Contains("GRAINS ENABLED: Your changes have been saved!", Boxes)
                     Assert.Equal({"4 BARLEY True", "1 CORN False", "6 OATS True", "3 SOYBEANS True", "2 WHEAT True"}, GrainRows(form))
                     Assert.Equal(New Byte() {4, 6, 3, 2, 0}, Eeprom(dir).Skip(64).Take(5).ToArray())
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub SaveChangesNeedsSoftware12()
-        Run(Sub()
-                Dim dir As String = NewTester(softwareVersion:=11)
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester(softwareVersion:=11)
+        RunForm(Sub(form)
                     Dim before As Byte() = Eeprom(dir)
                     ChangeSelection(form)
                     form.Button21.PerformClick()
                     Assert.Contains("Feature not available!: In order to use this feature you must update your tester to the latest software version!", Boxes)
                     Assert.Equal(before, Eeprom(dir))
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub AWriteEchoedWronglyIsNotReportedAsSaved()
-        Run(Sub()
-                Dim dir As String = NewTester()
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester()
+        RunForm(Sub(form)
                     File.SetAttributes(Path.Combine(dir, "eeprom.bin"), FileAttributes.ReadOnly)
                     ChangeSelection(form)
                     form.Button21.PerformClick()
                     Assert.DoesNotContain("GRAINS ENABLED: Your changes have been saved!", Boxes)
                     Assert.Equal({"4 BARLEY False", "1 CORN True", "6 OATS True", "3 SOYBEANS True", "2 WHEAT True"}, GrainRows(form))
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
 End Class

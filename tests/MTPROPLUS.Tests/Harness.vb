@@ -125,6 +125,18 @@ Module Harness
         Return form
     End Function
 
+    ''' <summary>Runs a test body on the form's thread with the form open, and closes it after.</summary>
+    Sub RunForm(ByVal body As Action(Of Main))
+        Run(Sub()
+                Dim form As Main = OpenForm()
+                Try
+                    body(form)
+                Finally
+                    CloseForm()
+                End Try
+            End Sub)
+    End Sub
+
     Sub CloseForm()
         Global.MTPRO_PLUS.My.MyProject.Forms.Main.Close()
         Global.MTPRO_PLUS.My.MyProject.Forms.Main = Nothing

@@ -22,11 +22,9 @@ Public Class ServiceTests
 
     <Fact>
     Sub DiagnosticsStreamToTheAgentAndItsCodesAreTaken()
-        Run(Sub()
-                Dim dir As String = NewTester()
-                File.WriteAllText(Path.Combine(dir, "keys"), "100000")
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester()
+        File.WriteAllText(Path.Combine(dir, "keys"), "100000")
+        RunForm(Sub(form)
                     Using agent As TcpClient = ConnectToAgent(form)
                         WaitFor(Function() agent.Available >= 100, "two packets")
                         Dim packet(49) As Byte
@@ -46,18 +44,13 @@ Public Class ServiceTests
                         WaitFor(Function() HidDevice.grain_service AndAlso HidDevice.software_service, "both codes")
                     End Using
                     WaitFor(Function() Boxes.Contains("CONNECTION STATUS: Disconnected from Customer Service"), "the disconnection message")
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub NoAgentNumberOrNobodyListeningGivesAMessageAndNoConnection()
-        Run(Sub()
-                NewTester()
-                Dim form As Main = OpenForm()
-                Try
+        NewTester()
+        RunForm(Sub(form)
                     form.TabControl.SelectedTab = form.Diag_tab
                     form.Button20.PerformClick()
                     Assert.Contains("CONTACT CUSTOMER SERVICE: To use this feature you must first contact customer service please refer to your user manual.", Boxes)
@@ -68,10 +61,7 @@ Public Class ServiceTests
                     Dim shown As String = Assert.Single(Boxes)
                     Assert.DoesNotContain("Connected to Customer Service", shown)
                     Assert.False(form.Timer_Diag.Enabled)
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>

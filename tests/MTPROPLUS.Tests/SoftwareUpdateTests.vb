@@ -18,10 +18,8 @@ Public Class SoftwareUpdateTests
 
     <Fact>
     Sub UpdateRunsThroughTheBootloaderAndTheTesterComesBackWithIt()
-        Run(Sub()
-                Dim dir As String = NewTester()
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester()
+        RunForm(Sub(form)
                     Dim statuses As List(Of String) = ReadySoftwareUpdate(form)
                     form.Button_SFT_Update.PerformClick()
                     WaitFor(Function() form.Button_SFT_Ok.Visible, "the update to complete", 30)
@@ -35,18 +33,13 @@ Public Class SoftwareUpdateTests
                     Assert.Equal("Device Connected!", form.TextBox_USB.Text)
                     Assert.Equal(6, Tabs(form).Length)
                     Assert.False(File.Exists(HidDevice.software_update_filename))
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub ACorruptFileFailsAndRetryStartsAgainFromLoading()
-        Run(Sub()
-                Dim dir As String = NewTester()
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester()
+        RunForm(Sub(form)
                     Dim statuses As List(Of String) = ReadySoftwareUpdate(form)
                     Dim good As String() = File.ReadAllLines(HidDevice.software_update_filename)
                     File.WriteAllLines(HidDevice.software_update_filename, {good(0).Substring(0, good(0).Length - 2) & "00", good.Last()})
@@ -61,10 +54,7 @@ Public Class SoftwareUpdateTests
                     form.Button_SFT_Retry.PerformClick()
                     WaitFor(Function() form.Button_SFT_Ok.Visible, "the update to complete", 30)
                     Assert.Equal({"Device is ready!", "Software update loaded successfully!", "Updating software!", "Software update complete!"}, statuses.Distinct())
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
 End Class

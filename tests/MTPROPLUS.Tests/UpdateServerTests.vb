@@ -28,10 +28,8 @@ Public Class UpdateServerTests
 
     <Fact>
     Sub GrainScaleCheckAndInstall()
-        Run(Sub()
-                Dim dir As String = NewTester()
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester()
+        RunForm(Sub(form)
                     ReadyGrainScaleUpdate(form)
                     Dim image As Byte() = File.ReadAllBytes(HidDevice.grain_update_filename)
                     form.Button_grain_update.PerformClick()
@@ -44,18 +42,13 @@ Public Class UpdateServerTests
                     Assert.False(File.Exists(HidDevice.grain_update_filename))
                     form.Button_grain_update_ok.PerformClick()
                     Assert.True(form.GroupBox_Chk_GRN_Updates.Visible)
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub GrainScaleInstallStopsWhenTheFileIsGoneOrTheWriteFails()
-        Run(Sub()
-                Dim dir As String = NewTester()
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester()
+        RunForm(Sub(form)
                     ReadyGrainScaleUpdate(form)
                     File.Delete(HidDevice.grain_update_filename)
                     form.Button_grain_update.PerformClick()
@@ -68,21 +61,16 @@ Public Class UpdateServerTests
                     form.Button_grain_update.PerformClick()
                     Assert.Equal("Update failed!", form.Label_grain_Status.Text)
                     Assert.True(form.Button_grain_update_ok.Visible)
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub GrainScaleCheckWithNoneNewerOrTheServerDown()
-        Run(Sub()
-                Dim dir As String = NewTester()
-                Dim stored As Byte() = Tester.DefaultEeprom()
-                stored(34) = 6
-                File.WriteAllBytes(Path.Combine(dir, "eeprom.bin"), stored)
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester()
+        Dim stored As Byte() = Tester.DefaultEeprom()
+        stored(34) = 6
+        File.WriteAllBytes(Path.Combine(dir, "eeprom.bin"), stored)
+        RunForm(Sub(form)
                     UseUpdateServer()
                     CheckGrainScales(form)
                     Assert.Contains("GRAIN SCALE UPDATES: No new grain scales are available!", Boxes)
@@ -94,18 +82,13 @@ Public Class UpdateServerTests
                     Assert.True(form.Label_Grain_Error1.Visible)
                     Assert.True(form.Button_Grain.Enabled)
                     Assert.Equal(1, HidDevice.tab_lock)
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub SoftwareCheckOffersNewerSoftwareAfterEnablingEveryGrainBelow12()
-        Run(Sub()
-                Dim dir As String = NewTester(softwareVersion:=11)
-                Dim form As Main = OpenForm()
-                Try
+        Dim dir As String = NewTester(softwareVersion:=11)
+        RunForm(Sub(form)
                     UseUpdateServer()
                     Answer("SOFTWARE UPDATES", "Yes")
                     CheckSoftware(form)
@@ -114,18 +97,13 @@ Public Class UpdateServerTests
                     Assert.True(form.GroupBox_Soft_Update.Visible)
                     Assert.Equal(New Byte() {4, 1, 6, 3, 2, 0}, Eeprom(dir).Skip(64).Take(6).ToArray())
                     Assert.True(File.Exists(HidDevice.software_update_filename))
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub SoftwareCheckWithNoneNewerOrTheServerDown()
-        Run(Sub()
-                NewTester(softwareVersion:=13)
-                Dim form As Main = OpenForm()
-                Try
+        NewTester(softwareVersion:=13)
+        RunForm(Sub(form)
                     UseUpdateServer()
                     CheckSoftware(form)
                     Assert.Contains("SOFTWARE UPDATES: No new software is available!", Boxes)
@@ -135,28 +113,20 @@ Public Class UpdateServerTests
                     CheckSoftware(form)
                     Assert.True(form.Label_Soft_Error1.Visible)
                     Assert.True(form.Button_CHK_Soft.Enabled)
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
     <Fact>
     Sub AServiceCodeOffersTheLatestThoughNotNewer()
-        Run(Sub()
-                NewTester(softwareVersion:=13)
-                Dim form As Main = OpenForm()
-                Try
+        NewTester(softwareVersion:=13)
+        RunForm(Sub(form)
                     UseUpdateServer()
                     HidDevice.software_service = True
                     Answer("SOFTWARE UPDATES", "No")
                     CheckSoftware(form)
                     Assert.Contains("SOFTWARE UPDATES: New Software is available do you want to update?", Boxes)
                     Assert.True(form.GroupBox_CHK_Soft_Updates.Visible)
-                Finally
-                    CloseForm()
-                End Try
-            End Sub)
+                End Sub)
     End Sub
 
 End Class
