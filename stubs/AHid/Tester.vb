@@ -115,16 +115,20 @@ Public Class Tester
         Return data
     End Function
 
-    ''' <summary>Stores bytes unless the EEPROM is write-protected (eeprom.bin read-only).</summary>
-    Shared Sub StoreEeprom(address As Integer, data As Byte(), offset As Integer, count As Integer)
+    ''' <summary>
+    ''' Stores bytes unless the EEPROM is write-protected (eeprom.bin read-only); returns the
+    ''' EEPROM as it then stands.
+    ''' </summary>
+    Shared Function StoreEeprom(address As Integer, data As Byte(), offset As Integer, count As Integer) As Byte()
         Dim image As Byte() = Eeprom()
         Dim file As String = FilePath("eeprom.bin")
-        If (IO.File.GetAttributes(file) And FileAttributes.ReadOnly) <> 0 Then Exit Sub
+        If (IO.File.GetAttributes(file) And FileAttributes.ReadOnly) <> 0 Then Return image
         For i As Integer = 0 To count - 1
             If address + i < EEPROM_SIZE Then image(address + i) = data(offset + i)
         Next
         IO.File.WriteAllBytes(file, image)
-    End Sub
+        Return image
+    End Function
 
     ''' <summary>No name, grain model 300 version 5, six slots of 32 possible, all but BARLEY enabled.</summary>
     Public Shared Function DefaultEeprom() As Byte()
@@ -187,9 +191,8 @@ Public Class Tester
         Dim count As Integer = Math.Min(CInt(request(32)), 32)
         Select Case request(35)
             Case 1 ' write EEPROM, echo what was stored
-                StoreEeprom(address, request, 0, count)
+                Dim image As Byte() = StoreEeprom(address, request, 0, count)
                 Dim echo As Byte() = CType(request.Clone(), Byte())
-                Dim image As Byte() = Eeprom()
                 For i As Integer = 0 To count - 1
                     If address + i < EEPROM_SIZE Then echo(i) = image(address + i)
                 Next
@@ -242,10 +245,10 @@ Public Class Tester
     ''' XplatUI.PostMessage, reached by reflection.
     ''' </summary>
     Public Shared Sub PostMessage(window As IntPtr, msg As Integer, wParam As IntPtr, lParam As IntPtr)
-        Dim xplat As Type = GetType(System.Windows.Forms.Form).Assembly.GetType("System.Windows.Forms.XplatUI")
-        Dim msgType As Type = GetType(System.Windows.Forms.Form).Assembly.GetType("System.Windows.Forms.Msg")
-        Dim post As MethodInfo = xplat.GetMethod("PostMessage", BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic,
-                                                 Nothing, {GetType(IntPtr), msgType, GetType(IntPtr), GetType(IntPtr)}, Nothing)
-        post.Invoke(Nothing, {window, [Enum].ToObject(msgType, msg), wParam, lParam})
+        xplatPostMessage.Invoke(Nothing, {window, [Enum].ToObject(msgType, msg), wParam, lParam})
     End Sub
+
+    Shared ReadOnly msgType As Type = GetType(System.Windows.Forms.Form).Assembly.GetType("System.Windows.Forms.Msg")
+    Shared ReadOnly xplatPostMessage As MethodInfo = GetType(System.Windows.Forms.Form).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod(
+        "PostMessage", BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic, Nothing, {GetType(IntPtr), msgType, GetType(IntPtr), GetType(IntPtr)}, Nothing)
 End Class
