@@ -14,22 +14,22 @@ Public Class Class1
     Const RESET_MS As Integer = 1000
 
     Private window As IntPtr
-    Private waiting As Boolean
+    Private watching As Boolean
     Private programming As Boolean
     Private image As List(Of String)
     Private ReadOnly texts As New List(Of IntPtr)
 
-    ''' <summary>Waits for the tester in its bootloader with these ids, then "Device is ready!".</summary>
+    ''' <summary>Until Close, each arrival of the tester in its bootloader with these ids posts "Device is ready!".</summary>
     Public Sub ReadyDevice(ByVal handle As IntPtr, ByVal vid As Integer, ByVal pid As Integer)
         window = handle
-        If vid <> Tester.BOOTLOADER_VID OrElse pid <> Tester.BOOTLOADER_PID Then Exit Sub
-        waiting = True
+        If vid <> Tester.BOOTLOADER_VID OrElse pid <> Tester.BOOTLOADER_PID OrElse watching Then Exit Sub
+        watching = True
         Start(Sub()
-                  Do While waiting
-                      If Tester.InBootloader() Then
-                          waiting = False
-                          Status("Device is ready!")
-                      End If
+                  Dim wasThere As Boolean = False
+                  Do While watching
+                      Dim there As Boolean = Tester.InBootloader()
+                      If there AndAlso Not wasThere Then Status("Device is ready!")
+                      wasThere = there
                       Thread.Sleep(POLL_MS)
                   Loop
               End Sub)
@@ -85,9 +85,9 @@ Public Class Class1
               End Sub)
     End Sub
 
-    ''' <summary>Stops waiting and frees the status texts.</summary>
+    ''' <summary>Stops watching and frees the status texts.</summary>
     Public Sub Close()
-        waiting = False
+        watching = False
         SyncLock texts
             For Each text As IntPtr In texts
                 Marshal.FreeHGlobal(text)

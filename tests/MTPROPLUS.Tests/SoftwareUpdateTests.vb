@@ -33,6 +33,16 @@ Public Class SoftwareUpdateTests
                     Assert.Equal("Device Connected!", form.TextBox_USB.Text)
                     Assert.Equal(6, Tabs(form).Length)
                     Assert.False(File.Exists(HidDevice.software_update_filename))
+
+                    ' A service code offers the latest again; the second update in this window
+                    ' goes through the bootloader readied by the first.
+                    HidDevice.software_service = True
+                    ReadySoftwareUpdate(form)
+                    statuses.Clear()
+                    form.Button_SFT_Update.PerformClick()
+                    WaitFor(Function() form.Button_SFT_Ok.Visible, "the second update to end", 30)
+                    Assert.Equal("Software update complete!", form.Label_Soft_Status.Text)
+                    Assert.Contains("Device is ready!", statuses)
                 End Sub)
     End Sub
 
