@@ -142,6 +142,12 @@ Module Harness
         Global.MTPRO_PLUS.My.MyProject.Forms.Main = Nothing
     End Sub
 
+    ''' <summary>Checks the update server for software, as the Software Updates tab does.</summary>
+    Sub CheckSoftware(ByVal form As Main)
+        form.TabControl.SelectedTab = form.Software_tab
+        form.Button_CHK_Soft.PerformClick()
+    End Sub
+
     ''' <summary>The tabs the main tab control shows.</summary>
     Function Tabs(ByVal form As Main) As String()
         Return form.TabControl.TabPages.Cast(Of TabPage)().Select(Function(t) t.Name).ToArray()

@@ -8,8 +8,7 @@ Public Class SoftwareUpdateTests
     Private Function ReadySoftwareUpdate(ByVal form As Main) As List(Of String)
         UseUpdateServer()
         Answer("SOFTWARE UPDATES", "Yes")
-        form.TabControl.SelectedTab = form.Software_tab
-        form.Button_CHK_Soft.PerformClick()
+        CheckSoftware(form)
         Assert.True(form.GroupBox_Soft_Update.Visible)
         Dim statuses As New List(Of String)
         AddHandler form.Label_Soft_Status.TextChanged, Sub(s, e) statuses.Add(form.Label_Soft_Status.Text)
@@ -37,8 +36,7 @@ Public Class SoftwareUpdateTests
                     ' A service code offers the latest again; the second update in this window
                     ' goes through the bootloader readied by the first.
                     HidDevice.software_service = True
-                    ReadySoftwareUpdate(form)
-                    statuses.Clear()
+                    statuses = ReadySoftwareUpdate(form)
                     form.Button_SFT_Update.PerformClick()
                     WaitFor(Function() form.Button_SFT_Ok.Visible, "the second update to end", 30)
                     Assert.Equal("Software update complete!", form.Label_Soft_Status.Text)

@@ -9,11 +9,6 @@ Public Class UpdateServerTests
         form.Button_Grain.PerformClick()
     End Sub
 
-    Private Sub CheckSoftware(ByVal form As Main)
-        form.TabControl.SelectedTab = form.Software_tab
-        form.Button_CHK_Soft.PerformClick()
-    End Sub
-
     ''' <summary>A newer scale on the server, accepted at both prompts, ready in the update box.</summary>
     Private Sub ReadyGrainScaleUpdate(ByVal form As Main)
         UseUpdateServer()
