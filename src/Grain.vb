@@ -21,8 +21,9 @@ Module grain
         BufferOut(34) = addresshigh
         BufferOut(33) = addresslow
         BufferOut(32) = GRAIN_ORDER_LENGTH
-        AHid_Write(IntfTrans, BufferOut, 36, BytesWritten)
-        Do While exteedata_received = False
+        Dim sent As Boolean = (0 <> AHid_Write(IntfTrans, BufferOut, 36, BytesWritten))
+        Dim until As Date = Date.Now.AddSeconds(REPLY_TIMEOUT_SECONDS)
+        Do While exteedata_received = False And sent And Date.Now < until
             Application.DoEvents()
         Loop
         Array.Copy(BufferIn, grain_order, GRAIN_ORDER_LENGTH)
@@ -66,8 +67,9 @@ Module grain
         BufferOut(33) = addresslow
         BufferOut(32) = GRAIN_ORDER_LENGTH
         buffercheck = 0
-        AHid_Write(IntfTrans, BufferOut, 36, BytesWritten)
-        Do While buffercheck = 0
+        Dim sent As Boolean = (0 <> AHid_Write(IntfTrans, BufferOut, 36, BytesWritten))
+        Dim until As Date = Date.Now.AddSeconds(REPLY_TIMEOUT_SECONDS)
+        Do While buffercheck = 0 And sent And Date.Now < until
             Application.DoEvents()
         Loop
         enable_diag()

@@ -56,6 +56,8 @@ Module HidDevice
     Public ftp_timeout As Integer
     Public update_timeout As Integer
     Public working_timeout As Integer
+    ' How long a request waits for the tester's reply before it gives up.
+    Public Const REPLY_TIMEOUT_SECONDS As Integer = 3
 
     Public serialnumber As Integer
     Public month As Byte

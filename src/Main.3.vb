@@ -251,10 +251,10 @@ Partial Public Class Main
     End Sub
 
     Private Sub USB_Disconnect()
-        ' Deregistration leaves HidDevice.Connected unchanged, and USB_Connect only registers
-        ' again while Connected is False.
+        ' Connected goes False with the interfaces, so USB_Connect registers them again.
         HidDevice.AHid_Deregister(HidDevice.IntfRec)
         HidDevice.AHid_Deregister(HidDevice.IntfTrans)
+        HidDevice.Connected = False
     End Sub
 
 #End Region
@@ -469,7 +469,8 @@ Partial Public Class Main
         Label_work_per.Hide()
 
 
-        MessageBox.Show("Personalization Updated!", "Personalization", MessageBoxButtons.OK)
+        ' Shown only when the name report went out.
+        If ret Then MessageBox.Show("Personalization Updated!", "Personalization", MessageBoxButtons.OK)
 
     End Sub
 

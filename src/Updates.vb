@@ -101,16 +101,20 @@ Module updates
                 x = x + 1
                 i = i + 1
             Loop
-            ' Cleared before each send; the wait below ends only when buffercheck becomes nonzero,
-            ' with no timeout, and 2 marks the chunk as failed.
+            ' Cleared before each send; the wait below ends when buffercheck becomes nonzero, and 2
+            ' marks the chunk as failed: a mismatched echo, a failed write or no echo within
+            ' REPLY_TIMEOUT_SECONDS.
             buffercheck = 0
             BufferOut(32) = x
             Dim retVal As Boolean
             retVal = (0 <> AHid_Write(IntfTrans, BufferOut, 36, BytesWritten))
+            If Not retVal Then buffercheck = 2
             ' Shows the bytes sent so far; the value must stay within the bar's Maximum.
             Main.ProgressBar_Grain_Update.Value = CInt(i)
+            Dim until As Date = Date.Now.AddSeconds(REPLY_TIMEOUT_SECONDS)
             Do While buffercheck = 0
                 Application.DoEvents()
+                If Date.Now > until Then buffercheck = 2
             Loop
             If buffercheck = 2 Then
                 Main.Label_grain_Status.Text = "Update failed!"

@@ -30,14 +30,15 @@ Module UsbDiagnostics
 
     Sub get_name()
         disable_diag()
-        ' Cleared before the request and waited on until the reply sets it; a missing reply leaves
-        ' this loop spinning.
+        ' Cleared before the request and waited on until the reply sets it; a failed write ends the
+        ' wait at once and a missing reply after REPLY_TIMEOUT_SECONDS.
         completed = False
         BufferOut(35) = &H4
         Dim BytesWritten As UInt32
         Dim retVal As Boolean
         retVal = (0 <> AHid_Write(IntfTrans, BufferOut, 36, BytesWritten))
-        Do While completed = False
+        Dim until As Date = Date.Now.AddSeconds(REPLY_TIMEOUT_SECONDS)
+        Do While completed = False And retVal And Date.Now < until
             Application.DoEvents()
         Loop
         enable_diag()
@@ -49,7 +50,8 @@ Module UsbDiagnostics
         Dim BytesWritten As UInt32
         Dim retVal As Boolean
         retVal = (0 <> AHid_Write(IntfTrans, BufferOut, 36, BytesWritten))
-        Do While completed = False
+        Dim until As Date = Date.Now.AddSeconds(REPLY_TIMEOUT_SECONDS)
+        Do While completed = False And retVal And Date.Now < until
             Application.DoEvents()
         Loop
         enable_diag()
@@ -63,7 +65,8 @@ Module UsbDiagnostics
         Dim BytesWritten As UInt32
         Dim retVal As Boolean
         retVal = (0 <> AHid_Write(IntfTrans, BufferOut, 36, BytesWritten))
-        Do While completed = False
+        Dim until As Date = Date.Now.AddSeconds(REPLY_TIMEOUT_SECONDS)
+        Do While completed = False And retVal And Date.Now < until
             Application.DoEvents()
         Loop
         ' Sorted by column 2 only after every grain row has arrived.

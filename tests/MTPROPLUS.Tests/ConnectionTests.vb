@@ -68,6 +68,12 @@ Public Class ConnectionTests
                     form.Label_personal_status.Text = "Saved"
                     GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form.TextBox_Last, {EventArgs.Empty})
                     Assert.Equal("", form.Label_personal_status.Text)
+
+                    ' With the cable out the name is neither written nor waited for.
+                    File.WriteAllText(Path.Combine(dir, "unplugged"), "")
+                    form.Button_Name.PerformClick()
+                    Assert.Equal("Device Disconnected!", form.TextBox_USB.Text)
+                    Assert.Equal("MARY ANN        O NEIL          ", Text.Encoding.ASCII.GetString(Eeprom(dir), 0, 32))
                 End Sub)
     End Sub
 

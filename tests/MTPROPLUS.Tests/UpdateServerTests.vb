@@ -56,6 +56,16 @@ Public Class UpdateServerTests
                     form.Button_grain_update.PerformClick()
                     Assert.Equal("Update failed!", form.Label_grain_Status.Text)
                     Assert.True(form.Button_grain_update_ok.Visible)
+
+                    ' The cable comes out as the update starts: the update fails instead of waiting.
+                    form.Button_grain_update_ok.PerformClick()
+                    File.SetAttributes(Path.Combine(dir, "eeprom.bin"), FileAttributes.Normal)
+                    ReadyGrainScaleUpdate(form)
+                    AddHandler form.Label_grain_Status.TextChanged,
+                        Sub(s, e) If form.Label_grain_Status.Text = "Updating!" Then File.WriteAllText(Path.Combine(dir, "unplugged"), "")
+                    form.Button_grain_update.PerformClick()
+                    Assert.Equal("Update failed!", form.Label_grain_Status.Text)
+                    Assert.Equal(Tester.DefaultEeprom(), Eeprom(dir))
                 End Sub)
     End Sub
 
