@@ -8,7 +8,7 @@ Partial Public Class Main
     ''' non-numeric text, so that case gets the update prompt.
     ''' </summary>
     Private Sub Button21_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button21.Click
-        Dim title, msg, response As String
+        Dim title, msg As String
         If Val(current_software_version) >= 12 Then
             working_timeout = 0
             Timer_working.Enabled = True
@@ -35,12 +35,12 @@ Partial Public Class Main
             If success Then
                 msg = "Your changes have been saved!"
                 title = "GRAINS ENABLED"
-                response = CStr(MessageBox.Show(msg, title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation))
+                MessageBox.Show(msg, title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
         Else
             msg = "In order to use this feature you must update your tester to the latest software version!"
             title = "Feature not available!"
-            response = CStr(MessageBox.Show(msg, title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation))
+            MessageBox.Show(msg, title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End If
     End Sub
 

@@ -287,8 +287,8 @@ Partial Public Class Main
     Private Sub Button_Grain_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Grain.Click
 
         Dim mbox As String
-        Dim ret As String
-        Dim txt_tele As String
+        Dim ret As DialogResult
+        Dim title As String
 
         Dim chk_update As Integer
 
@@ -337,18 +337,16 @@ Partial Public Class Main
             Label_Grain_Update.Show()
 
             mbox = "New grain scales are available do you want to update?"     'display the message
-            txt_tele = "GRAIN SCALE UPDATES"
-            ' MessageBox results are kept as strings and compared with numbers: 6 is Yes, 7 is No
-            ' and 1 is OK.
-            ret = CStr(MessageBox.Show(mbox, txt_tele, MessageBoxButtons.YesNo, MessageBoxIcon.Question))
+            title = "GRAIN SCALE UPDATES"
+            ret = MessageBox.Show(mbox, title, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
 
-            If ret = 6 Then 'if yes was selected
+            If ret = DialogResult.Yes Then 'if yes was selected
                 GroupBox_Grain_information.Hide()
                 mbox = "Updates to the grain scales will remove personalization settings, user calibrations, grain averages and will enable all grains." & vbCrLf & vbCrLf & "Continue?"
-                txt_tele = "GRAIN SCALE UPDATE WARNING"
-                ret = CStr(MessageBox.Show(mbox, txt_tele, MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation))
+                title = "GRAIN SCALE UPDATE WARNING"
+                ret = MessageBox.Show(mbox, title, MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
 
-                If ret = 6 Then
+                If ret = DialogResult.Yes Then
                     GroupBox_Grain_Warning.Hide()
                     GroupBox_Grain_Update.Show()
                     Button_grain_update.Show()
@@ -360,12 +358,12 @@ Partial Public Class Main
 
                 End If
 
-                If ret = 7 Then
+                If ret = DialogResult.No Then
                     updates.Startup_Grain_Updates()
                 End If
             End If
 
-            If ret = 7 Then 'no selected
+            If ret = DialogResult.No Then 'no selected
                 updates.Startup_Grain_Updates()
             End If
         End If
@@ -375,9 +373,9 @@ Partial Public Class Main
             Label_Grain_Update.Show()
 
             mbox = "No new grain scales are available!"     'display the message
-            txt_tele = "GRAIN SCALE UPDATES"
-            ret = CStr(MessageBox.Show(mbox, txt_tele, MessageBoxButtons.OK, MessageBoxIcon.Exclamation))
-            If ret = 1 Then  'ok button pressed
+            title = "GRAIN SCALE UPDATES"
+            ret = MessageBox.Show(mbox, title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            If ret = DialogResult.OK Then  'ok button pressed
 
                 updates.Startup_Grain_Updates()
 
@@ -665,8 +663,8 @@ Partial Public Class Main
     Private Sub Button_CHK_Soft_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_CHK_Soft.Click
 
         Dim mbox As String
-        Dim ret As String
-        Dim txt_tele As String
+        Dim ret As DialogResult
+        Dim title As String
         Dim chk_update As Integer
 
         Button_CHK_Soft.Enabled = False ' disable the button when checking
@@ -711,10 +709,10 @@ Partial Public Class Main
             Label_Soft_update.Show()
 
             mbox = "New Software is available do you want to update?"     'display the message
-            txt_tele = "SOFTWARE UPDATES"
-            ret = CStr(MessageBox.Show(mbox, txt_tele, MessageBoxButtons.YesNo, MessageBoxIcon.Question))
+            title = "SOFTWARE UPDATES"
+            ret = MessageBox.Show(mbox, title, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
 
-            If ret = 6 Then 'if yes was selected
+            If ret = DialogResult.Yes Then 'if yes was selected
 
                 GroupBox_Soft_Update.Show()
                 GroupBox_Soft_information.Hide()
@@ -724,7 +722,7 @@ Partial Public Class Main
                     update_eeprom()
                 End If
             End If
-            If ret = 7 Then 'no selected
+            If ret = DialogResult.No Then 'no selected
                 updates.Startup_Software_Updates()
             End If
         End If
@@ -734,9 +732,9 @@ Partial Public Class Main
             Label_Soft_update.Show()
 
             mbox = "No new software is available!"     'display the message
-            txt_tele = "SOFTWARE UPDATES"
-            ret = CStr(MessageBox.Show(mbox, txt_tele, MessageBoxButtons.OK, MessageBoxIcon.Exclamation))
-            If ret = 1 Then 'ok button pressed
+            title = "SOFTWARE UPDATES"
+            ret = MessageBox.Show(mbox, title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            If ret = DialogResult.OK Then 'ok button pressed
                 updates.Startup_Software_Updates()
             End If
         End If
