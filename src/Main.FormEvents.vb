@@ -29,12 +29,6 @@ Partial Public Class Main
         HidDevice.tab_lock = 1
         HidDevice.update_ready = False
 
-        Dim my_width As Integer
-        Dim my_height As Integer
-
-        my_width = Screen.FromControl(Me).Bounds.Size.Width
-        my_height = Screen.FromControl(Me).Bounds.Size.Height
-
         ' Both clients are initialized before USB_Connect, and Main_FormClosed releases them.
         FirmwareFtp.ftpClient.Initialize("YOUR_SOCKETTOOLS_LICENSE_KEY")
         service.sockClient.Initialize("YOUR_SOCKETTOOLS_LICENSE_KEY")

@@ -1,17 +1,9 @@
-Imports System.IO
-Imports Microsoft.VisualBasic.FileIO
-
-Imports System.Security.Permissions
-Imports SocketTools
-
 Partial Public Class Main
     Inherits System.Windows.Forms.Form
 
 #Region "USB Protected set"
 
     Protected Sub Dlg_OnDataReceived(ByRef m As Message)
-        Dim buffer As String
-
         Dim sofversion As String
         Dim num_read As UInteger
         Dim num_report As UInteger
@@ -275,7 +267,7 @@ Partial Public Class Main
         Dim num As UInteger
         ' Report number 9 goes in byte 35.
         HidDevice.BufferOut(35) = 9
-        Dim ret As Boolean = HidDevice.AHid_Write(HidDevice.IntfTrans, HidDevice.BufferOut, 36, num)
+        HidDevice.AHid_Write(HidDevice.IntfTrans, HidDevice.BufferOut, 36, num)
 
         ' From here on, Timer_update_timeout drives the update from the status label.
         ' update_timeout counts its ticks from zero.

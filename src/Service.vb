@@ -25,7 +25,6 @@ Module service
 
         ' Diagnostic streaming starts only once Connect has succeeded.
         Main.Timer_Diag.Enabled = True
-        Exit Sub
 
     End Sub
     ''' <summary>
@@ -194,9 +193,8 @@ Module service
         ' When the socket is not connected the packet is dropped without notice and the timer
         ' keeps ticking.
         If sockClient.IsConnected Then
-            Dim BytesSent As Integer
             ' Only indices 0 to 49 are sent; index 50 never leaves the buffer.
-            BytesSent = sockClient.Write(BufferOut, 50)
+            sockClient.Write(BufferOut, 50)
         End If
 
     End Sub

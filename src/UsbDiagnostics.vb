@@ -6,24 +6,21 @@ Module UsbDiagnostics
     ''' BufferOut keeps whatever the previous packet left in its other bytes.
     ''' </summary>
     Sub enable_diag()
-        BufferOut(35) = CByte(8)
+        BufferOut(35) = 8
         BufferOut(32) = 0
 
         Dim BytesWritten As UInt32
-        Dim retVal As Boolean
-        retVal = (0 <> AHid_Write(IntfTrans, BufferOut, 36, BytesWritten))
-        Exit Sub
+        AHid_Write(IntfTrans, BufferOut, 36, BytesWritten)
 
     End Sub
     Sub disable_diag()
 
 
-        BufferOut(35) = CByte(8)
+        BufferOut(35) = 8
         BufferOut(32) = 1
 
-        Dim returnVal As Boolean
         Dim BytesWritten As UInt32
-        returnVal = (0 <> AHid_Write(IntfTrans, BufferOut, 36, BytesWritten))
+        AHid_Write(IntfTrans, BufferOut, 36, BytesWritten)
 
     End Sub
 
@@ -61,7 +58,7 @@ Module UsbDiagnostics
         completed = False
         ' Grain rows are counted from 1 as they arrive.
         grain_ctr = 1
-        BufferOut(35) = CByte(3)
+        BufferOut(35) = 3
         Dim BytesWritten As UInt32
         Dim retVal As Boolean
         retVal = (0 <> AHid_Write(IntfTrans, BufferOut, 36, BytesWritten))
