@@ -34,7 +34,7 @@ Partial Class Main
         Me.TextBox_Software_Current = New System.Windows.Forms.TextBox
         Me.Button_SFT_Update = New System.Windows.Forms.Button
         Me.GroupBox_Diag = New System.Windows.Forms.GroupBox
-        Me.Button20 = New System.Windows.Forms.Button
+        Me.Button_SRV_Connect = New System.Windows.Forms.Button
         Me.Label20 = New System.Windows.Forms.Label
         Me.Label19 = New System.Windows.Forms.Label
         Me.Label18 = New System.Windows.Forms.Label
@@ -152,7 +152,7 @@ Partial Class Main
         Me.PictureBox_gears = New System.Windows.Forms.PictureBox
         Me.Label92 = New System.Windows.Forms.Label
         Me.Label93 = New System.Windows.Forms.Label
-        Me.Button21 = New System.Windows.Forms.Button
+        Me.Button_Save_Grains = New System.Windows.Forms.Button
         Me.Label34 = New System.Windows.Forms.Label
         Me.Diag_tab = New System.Windows.Forms.TabPage
         Me.Label94 = New System.Windows.Forms.Label
@@ -549,16 +549,16 @@ Partial Class Main
         Me.GroupBox_Diag.TabIndex = 6
         Me.GroupBox_Diag.TabStop = False
         '
-        'Button20
+        'Button_SRV_Connect
         '
-        Me.Button20.Font = New System.Drawing.Font("Microsoft Sans Serif", 9.75!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.Button20.ForeColor = System.Drawing.Color.Black
-        Me.Button20.Location = New System.Drawing.Point(683, 363)
-        Me.Button20.Name = "Button20"
-        Me.Button20.Size = New System.Drawing.Size(144, 56)
-        Me.Button20.TabIndex = 35
-        Me.Button20.Text = "Connect to  Customer Service"
-        Me.Button20.UseVisualStyleBackColor = True
+        Me.Button_SRV_Connect.Font = New System.Drawing.Font("Microsoft Sans Serif", 9.75!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Button_SRV_Connect.ForeColor = System.Drawing.Color.Black
+        Me.Button_SRV_Connect.Location = New System.Drawing.Point(683, 363)
+        Me.Button_SRV_Connect.Name = "Button_SRV_Connect"
+        Me.Button_SRV_Connect.Size = New System.Drawing.Size(144, 56)
+        Me.Button_SRV_Connect.TabIndex = 35
+        Me.Button_SRV_Connect.Text = "Connect to  Customer Service"
+        Me.Button_SRV_Connect.UseVisualStyleBackColor = True
         '
         'Label20
         '
@@ -1823,7 +1823,7 @@ Partial Class Main
         Me.Graindata_tab.Controls.Add(Me.PictureBox_gears)
         Me.Graindata_tab.Controls.Add(Me.Label92)
         Me.Graindata_tab.Controls.Add(Me.Label93)
-        Me.Graindata_tab.Controls.Add(Me.Button21)
+        Me.Graindata_tab.Controls.Add(Me.Button_Save_Grains)
         Me.Graindata_tab.Controls.Add(Me.Label34)
         Me.Graindata_tab.Controls.Add(Me.DataGridView_Grain)
         Me.Graindata_tab.Controls.Add(Me.Label5)
@@ -1874,14 +1874,14 @@ Partial Class Main
         Me.Label93.Text = "You can select the grains you want available in the tester by using the checkboxe" & _
             "s in the" & Global.Microsoft.VisualBasic.ChrW(13) & Global.Microsoft.VisualBasic.ChrW(10) & " ""ENABLE"" column next to each grain. "
         '
-        'Button21
+        'Button_Save_Grains
         '
-        Me.Button21.Location = New System.Drawing.Point(598, 256)
-        Me.Button21.Name = "Button21"
-        Me.Button21.Size = New System.Drawing.Size(83, 61)
-        Me.Button21.TabIndex = 17
-        Me.Button21.Text = "SAVE CHANGES"
-        Me.Button21.UseVisualStyleBackColor = True
+        Me.Button_Save_Grains.Location = New System.Drawing.Point(598, 256)
+        Me.Button_Save_Grains.Name = "Button_Save_Grains"
+        Me.Button_Save_Grains.Size = New System.Drawing.Size(83, 61)
+        Me.Button_Save_Grains.TabIndex = 17
+        Me.Button_Save_Grains.Text = "SAVE CHANGES"
+        Me.Button_Save_Grains.UseVisualStyleBackColor = True
         '
         'Label34
         '
@@ -1898,7 +1898,7 @@ Partial Class Main
         Me.Diag_tab.BackColor = System.Drawing.SystemColors.Control
         Me.Diag_tab.Controls.Add(Me.Label_service_number)
         Me.Diag_tab.Controls.Add(Me.TextBox_SRV_number)
-        Me.Diag_tab.Controls.Add(Me.Button20)
+        Me.Diag_tab.Controls.Add(Me.Button_SRV_Connect)
         Me.Diag_tab.Controls.Add(Me.Label94)
         Me.Diag_tab.Controls.Add(Me.TextBox_SFT_version)
         Me.Diag_tab.Controls.Add(Me.Label30)

@@ -7,7 +7,7 @@ Partial Public Class Main
     ''' Runs only when the tester software version is 12 or higher; Val gives 0 for blank or
     ''' non-numeric text, so that case gets the update prompt.
     ''' </summary>
-    Private Sub Button21_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button21.Click
+    Private Sub Button_Save_Grains_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_Save_Grains.Click
         Dim title, msg As String
         If Val(current_software_version) >= 12 Then
             working_timeout = 0
@@ -45,7 +45,7 @@ Partial Public Class Main
     End Sub
 
     ''' <summary>
-    ''' Counts ticks for the wait loop in Button21_Click.
+    ''' Counts ticks for the wait loop in Button_Save_Grains_Click.
     ''' </summary>
     Private Sub Timer_working_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer_working.Tick
         working_timeout = working_timeout + 1
@@ -55,7 +55,7 @@ Partial Public Class Main
 
 #Region "Customer Service Tab"
 
-    Private Sub Button20_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button20.Click
+    Private Sub Button_SRV_Connect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_SRV_Connect.Click
         service.service_connect()
     End Sub
 

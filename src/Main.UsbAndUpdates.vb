@@ -4,13 +4,13 @@ Partial Public Class Main
 #Region "USB Protected set"
 
     Protected Sub Dlg_OnDataReceived(ByRef m As Message)
-        Dim sofversion As String
+        Dim gr_percent As String
         Dim num_read As UInteger
         Dim num_report As UInteger
         Dim gr_type As String
         Dim gr_scale As String
         Dim gr_high As String
-        Dim sername As String
+        Dim make_date As String
         Dim ctr As Integer
         Dim first_name As String
         Dim ret As Boolean
@@ -38,10 +38,10 @@ Partial Public Class Main
                     gr_type = gr_type & Microsoft.VisualBasic.Chr(HidDevice.BufferIn(ctr))
                 Next
 
-                ' sofversion holds the grain percentage here, not a version. Bytes 20-21 are low
-                ' byte first and in tenths, so 244 and 1 give 500, shown as "50%".
-                sofversion = ((HidDevice.BufferIn(20) + (HidDevice.BufferIn(21) * 256)) / 10).ToString
-                sofversion = sofversion & "%"
+                ' Bytes 20-21 are low byte first and in tenths, so 244 and 1 give 500, shown as
+                ' "50%".
+                gr_percent = ((HidDevice.BufferIn(20) + (HidDevice.BufferIn(21) * 256)) / 10).ToString
+                gr_percent = gr_percent & "%"
                 ' The scale is high byte first (16, then 17), the opposite order to the
                 ' percentage. For example, 1 and 44 give 300.
                 gr_scale = (((HidDevice.BufferIn(17) + (HidDevice.BufferIn(16) * 256)))).ToString
@@ -52,7 +52,7 @@ Partial Public Class Main
                 ' Slots whose name starts with a space are not listed. grain_ctr still advances
                 ' below, so the number in each row matches the device slot.
                 If Mid(gr_type, 1, 1) <> " " Then
-                    DataGridView_Grain.Rows.Add(False, HidDevice.grain_ctr, gr_type, gr_scale, gr_high, sofversion)
+                    DataGridView_Grain.Rows.Add(False, HidDevice.grain_ctr, gr_type, gr_scale, gr_high, gr_percent)
                 End If
                 HidDevice.grain_ctr = HidDevice.grain_ctr + 1
 
@@ -110,11 +110,11 @@ Partial Public Class Main
                 HidDevice.month = HidDevice.BufferIn(8)
                 HidDevice.day = HidDevice.BufferIn(9)
                 HidDevice.year = HidDevice.BufferIn(10)
-                sername = HidDevice.BufferIn(8).ToString
-                sername = sername & "/" & HidDevice.BufferIn(9).ToString
+                make_date = HidDevice.BufferIn(8).ToString
+                make_date = make_date & "/" & HidDevice.BufferIn(9).ToString
                 ' The year byte is shown after a literal "20".
-                sername = sername & "/20" & HidDevice.BufferIn(10).ToString
-                TextBox_Date.Text = sername
+                make_date = make_date & "/20" & HidDevice.BufferIn(10).ToString
+                TextBox_Date.Text = make_date
 
                 ' grains_total tells the report 3 handler when the grain list is complete.
                 HidDevice.grains_total = HidDevice.BufferIn(11)

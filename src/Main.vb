@@ -302,7 +302,7 @@ Partial Public Class Main
     Friend WithEvents TabPage11 As System.Windows.Forms.TabPage
     Friend WithEvents TabPage12 As System.Windows.Forms.TabPage
     Friend WithEvents Label91 As System.Windows.Forms.Label
-    Friend WithEvents Button21 As System.Windows.Forms.Button
+    Friend WithEvents Button_Save_Grains As System.Windows.Forms.Button
     Friend WithEvents Label93 As System.Windows.Forms.Label
     Friend WithEvents Label92 As System.Windows.Forms.Label
     Friend WithEvents TextBox_SFT_version As System.Windows.Forms.TextBox
@@ -330,7 +330,7 @@ Partial Public Class Main
     Friend WithEvents Timer_working As System.Windows.Forms.Timer
     Friend WithEvents PictureBox_work_per As System.Windows.Forms.PictureBox
     Friend WithEvents Label_work_per As System.Windows.Forms.Label
-    Friend WithEvents Button20 As System.Windows.Forms.Button
+    Friend WithEvents Button_SRV_Connect As System.Windows.Forms.Button
     ''' <summary>
     ''' Tick runs on the UI thread. Device reads done in the handler hold up painting and input
     ''' until they return.

@@ -37,115 +37,115 @@ Module service
         Dim addresslow As Byte
         
         '---parses temp ref ---
-        Const ctoc = "C"
-        Dim a As String
-        Dim celltempoffset As String
+        Const celsius = "C"
+        Dim text As String
+        Dim celltemp As String
 
         ' A new array on every call, so bytes not set here (37 to 50) are always zero.
         Dim BufferOut(50) As Byte
 
-        Dim dummy As Long
+        Dim value As Long
 
 
-        a = Main.TextBox_Cell.Text
-        dummy = Val(a)
-        address_convert(dummy, addresshigh, addresslow)
+        text = Main.TextBox_Cell.Text
+        value = Val(text)
+        address_convert(value, addresshigh, addresslow)
         BufferOut(3) = addresshigh
         BufferOut(2) = addresslow
 
 
         '---sends cell temp offset ---
-        a = Main.TextBox_Celladj.Text
-        dummy = Val(a)
+        text = Main.TextBox_Celladj.Text
+        value = Val(text)
         ' The value must be 0 to 255 or CByte raises OverflowException and no packet is sent this
         ' tick.
-        BufferOut(16) = CByte(dummy)
+        BufferOut(16) = CByte(value)
 
         '---sends cell temp ref---
-        a = Main.TextBox_Cellref.Text
-        dummy = Val(a)
-        address_convert(dummy, addresshigh, addresslow)
+        text = Main.TextBox_Cellref.Text
+        value = Val(text)
+        address_convert(value, addresshigh, addresslow)
         BufferOut(5) = addresshigh
         BufferOut(4) = addresslow
 
         '---sends cell temp (TEMP) ---
-        a = Main.TextBox_celltemp.Text
+        text = Main.TextBox_celltemp.Text
         ' Drops the "C" suffix and scales by 10 to keep one decimal, e.g. "23.5C" gives 235, high
         ' byte &H00 and low byte &HEB.
-        celltempoffset = Replace(a, ctoc, "")
-        dummy = Val(celltempoffset) * 10
-        address_convert(dummy, addresshigh, addresslow)
+        celltemp = Replace(text, celsius, "")
+        value = Val(celltemp) * 10
+        address_convert(value, addresshigh, addresslow)
         BufferOut(1) = addresshigh
         BufferOut(0) = addresslow
 
         '---sends System Battery value---
-        a = Main.TextBox_sysbat.Text
-        dummy = Val(a)
-        address_convert(dummy, addresshigh, addresslow)
+        text = Main.TextBox_sysbat.Text
+        value = Val(text)
+        address_convert(value, addresshigh, addresslow)
         BufferOut(9) = addresshigh
         BufferOut(8) = addresslow
 
         '---sends Backup battery voltage---
-        a = Main.TextBox_backbat.Text
-        dummy = Val(a)
-        address_convert(dummy, addresshigh, addresslow)
+        text = Main.TextBox_backbat.Text
+        value = Val(text)
+        address_convert(value, addresshigh, addresslow)
         BufferOut(7) = addresshigh
         BufferOut(6) = addresslow
 
         '---sends high range offset---
-        a = Main.TextBox_High_Offset.Text
-        dummy = Val(a)
-        BufferOut(17) = CByte(dummy)
+        text = Main.TextBox_High_Offset.Text
+        value = Val(text)
+        BufferOut(17) = CByte(value)
 
         '---sends high range reference---
-        a = Main.TextBox_High_Ref.Text
-        dummy = Val(a)
-        address_convert(dummy, addresshigh, addresslow)
+        text = Main.TextBox_High_Ref.Text
+        value = Val(text)
+        address_convert(value, addresshigh, addresslow)
         BufferOut(18) = addresshigh
         BufferOut(19) = addresslow
 
         '---sends open module offset---
-        a = Main.TextBox_Open_Offset.Text
-        dummy = Val(a)
-        BufferOut(20) = CByte(dummy)
+        text = Main.TextBox_Open_Offset.Text
+        value = Val(text)
+        BufferOut(20) = CByte(value)
 
         '---sends open module reference---
-        a = Main.TextBox_Open_Ref.Text
-        dummy = Val(a)
-        address_convert(dummy, addresshigh, addresslow)
+        text = Main.TextBox_Open_Ref.Text
+        value = Val(text)
+        address_convert(value, addresshigh, addresslow)
         BufferOut(21) = addresshigh
         BufferOut(22) = addresslow
 
         '---sends temperature reference ---
-        a = Main.TextBox_Temp_Ref.Text
-        dummy = Val(a)
-        address_convert(dummy, addresshigh, addresslow)
+        text = Main.TextBox_Temp_Ref.Text
+        value = Val(text)
+        address_convert(value, addresshigh, addresslow)
         BufferOut(23) = addresshigh
         BufferOut(24) = addresslow
 
         '---sends current grain model---
-        dummy = Val(current_grain_model)
-        address_convert(dummy, addresshigh, addresslow)
+        value = Val(current_grain_model)
+        address_convert(value, addresshigh, addresslow)
         BufferOut(25) = addresshigh
         BufferOut(26) = addresslow
 
         '---sends current grain version---
-        dummy = Val(current_grain_version)
-        BufferOut(27) = CByte(dummy)
+        value = Val(current_grain_version)
+        BufferOut(27) = CByte(value)
 
         '---sends current software model---
-        dummy = Val(current_software_model)
-        address_convert(dummy, addresshigh, addresslow)
+        value = Val(current_software_model)
+        address_convert(value, addresshigh, addresslow)
         BufferOut(28) = addresshigh
         BufferOut(29) = addresslow
 
         '---sends current software version---
-        dummy = Val(current_software_version)
-        BufferOut(30) = CByte(dummy)
+        value = Val(current_software_version)
+        BufferOut(30) = CByte(value)
 
         '---sends serial number---
-        dummy = serialnumber
-        address_convert(dummy, addresshigh, addresslow)
+        value = serialnumber
+        address_convert(value, addresshigh, addresslow)
         BufferOut(31) = addresshigh
         BufferOut(32) = addresslow
 

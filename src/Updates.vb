@@ -147,21 +147,21 @@ Module updates
     ''' digits are used, e.g. &amp;H12345 gives &amp;H12 and &amp;H34. It always returns True.
     ''' </summary>
     Function address_convert(ByVal number As Long, ByRef addresshigh As Byte, ByRef addresslow As Byte) As Boolean
-        Dim hex_followers As String
+        Dim hex_digits As String
 
-        hex_followers = Hex(number)
-        If Len(hex_followers) = 1 Then
-            hex_followers = "000" & hex_followers
+        hex_digits = Hex(number)
+        If Len(hex_digits) = 1 Then
+            hex_digits = "000" & hex_digits
         End If
-        If Len(hex_followers) = 2 Then
-            hex_followers = "00" & hex_followers
+        If Len(hex_digits) = 2 Then
+            hex_digits = "00" & hex_digits
         End If
-        If Len(hex_followers) = 3 Then
-            hex_followers = "0" & hex_followers
+        If Len(hex_digits) = 3 Then
+            hex_digits = "0" & hex_digits
         End If
 
-        addresshigh = CByte(Val("&h" & Mid(hex_followers, 1, 2)))
-        addresslow = CByte(Val("&h" & Mid(hex_followers, 3, 2)))
+        addresshigh = CByte(Val("&h" & Mid(hex_digits, 1, 2)))
+        addresslow = CByte(Val("&h" & Mid(hex_digits, 3, 2)))
 
         address_convert = True
     End Function

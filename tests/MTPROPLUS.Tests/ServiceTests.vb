@@ -13,7 +13,7 @@ Public Class ServiceTests
         form.TabControl.SelectedTab = form.Diag_tab
         WaitFor(Function() form.TextBox_Cell.Text <> "", "a diagnostic report")
         form.TextBox_SRV_number.Text = CType(agent.LocalEndpoint, IPEndPoint).Port.ToString()
-        form.Button20.PerformClick()
+        form.Button_SRV_Connect.PerformClick()
         Dim client As TcpClient = agent.AcceptTcpClient()
         agent.Stop()
         WaitFor(Function() Boxes.Contains("CONNECTION STATUS: Connected to Customer Service"), "the connection message")
@@ -52,12 +52,12 @@ Public Class ServiceTests
         NewTester()
         RunForm(Sub(form)
                     form.TabControl.SelectedTab = form.Diag_tab
-                    form.Button20.PerformClick()
+                    form.Button_SRV_Connect.PerformClick()
                     Assert.Contains("CONTACT CUSTOMER SERVICE: To use this feature you must first contact customer service please refer to your user manual.", Boxes)
 
                     Boxes.Clear()
                     form.TextBox_SRV_number.Text = FreePort().ToString()
-                    form.Button20.PerformClick()
+                    form.Button_SRV_Connect.PerformClick()
                     Dim shown As String = Assert.Single(Boxes)
                     Assert.DoesNotContain("Connected to Customer Service", shown)
                     Assert.False(form.Timer_Diag.Enabled)
