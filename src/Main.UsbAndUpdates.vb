@@ -4,12 +4,12 @@ Partial Public Class Main
 #Region "USB Protected set"
 
     Protected Sub Dlg_OnDataReceived(ByRef m As Message)
-        Dim gr_percent As String
+        Dim gr_average As String
         Dim num_read As UInteger
         Dim num_report As UInteger
         Dim gr_type As String
-        Dim gr_scale As String
-        Dim gr_high As String
+        Dim gr_times As String
+        Dim gr_calibration As String
         Dim make_date As String
         Dim ctr As Integer
         Dim first_name As String
@@ -32,27 +32,27 @@ Partial Public Class Main
                 HidDevice.exteedata_received = True
             End If
 
-            If num_report = 3 Then ' Grain type, scale, high and percentage
+            If num_report = 3 Then ' Grain type, times tested, calibration and average
                 gr_type = ""
                 For ctr = 0 To 15
                     gr_type = gr_type & Microsoft.VisualBasic.Chr(HidDevice.BufferIn(ctr))
                 Next
 
-                ' Bytes 20-21 are low byte first and in tenths, so 244 and 1 give 500, shown as
-                ' "50%".
-                gr_percent = ((HidDevice.BufferIn(20) + (HidDevice.BufferIn(21) * 256)) / 10).ToString
-                gr_percent = gr_percent & "%"
-                ' The scale is high byte first (16, then 17), the opposite order to the
-                ' percentage. For example, 1 and 44 give 300.
-                gr_scale = (((HidDevice.BufferIn(17) + (HidDevice.BufferIn(16) * 256)))).ToString
-                ' The high value is high byte first, offset by 50 and in tenths. For example, 1
+                ' The average in bytes 20-21 is low byte first and in tenths, so 244 and 1 give 500,
+                ' shown as "50%".
+                gr_average = ((HidDevice.BufferIn(20) + (HidDevice.BufferIn(21) * 256)) / 10).ToString
+                gr_average = gr_average & "%"
+                ' Times tested is high byte first (16, then 17), the opposite order to the average.
+                ' For example, 1 and 44 give 300.
+                gr_times = (((HidDevice.BufferIn(17) + (HidDevice.BufferIn(16) * 256)))).ToString
+                ' The calibration is high byte first, offset by 50 and in tenths. For example, 1
                 ' and 44 give 300, and (300 - 50) / 10 = 25.
-                gr_high = (((HidDevice.BufferIn(19) + (HidDevice.BufferIn(18) * 256)) - 50) / 10).ToString
+                gr_calibration = (((HidDevice.BufferIn(19) + (HidDevice.BufferIn(18) * 256)) - 50) / 10).ToString
 
                 ' Slots whose name starts with a space are not listed. grain_ctr still advances
                 ' below, so the number in each row matches the device slot.
                 If Mid(gr_type, 1, 1) <> " " Then
-                    DataGridView_Grain.Rows.Add(False, HidDevice.grain_ctr, gr_type, gr_scale, gr_high, gr_percent)
+                    DataGridView_Grain.Rows.Add(False, HidDevice.grain_ctr, gr_type, gr_times, gr_calibration, gr_average)
                 End If
                 HidDevice.grain_ctr = HidDevice.grain_ctr + 1
 

@@ -152,16 +152,17 @@ Public Class Tester
     End Function
 
     ''' <summary>
-    ''' One slot's 22 bytes of report 3: the name in 16 characters, the scale and the high value
-    ''' (in tenths, offset by 50) high byte first, the percentage (in tenths) low byte first.
+    ''' One slot's 22 bytes of report 3: the name in 16 characters, times tested and the
+    ''' calibration (in tenths, offset by 50) high byte first, the average (in tenths) low byte
+    ''' first.
     ''' </summary>
-    Public Shared Sub WriteSlot(image As Byte(), slot As Integer, name As String, scale As Integer, high As Integer, percent As Integer)
+    Public Shared Sub WriteSlot(image As Byte(), slot As Integer, name As String, times As Integer, calibration As Integer, average As Integer)
         Dim at As Integer = 256 + (slot - 1) * 32
         Dim text As Byte() = Encoding.ASCII.GetBytes(name.PadRight(16).Substring(0, 16))
         Array.Copy(text, 0, image, at, 16)
-        image(at + 16) = CByte(scale \ 256) : image(at + 17) = CByte(scale Mod 256)
-        image(at + 18) = CByte(high \ 256) : image(at + 19) = CByte(high Mod 256)
-        image(at + 20) = CByte(percent Mod 256) : image(at + 21) = CByte(percent \ 256)
+        image(at + 16) = CByte(times \ 256) : image(at + 17) = CByte(times Mod 256)
+        image(at + 18) = CByte(calibration \ 256) : image(at + 19) = CByte(calibration Mod 256)
+        image(at + 20) = CByte(average Mod 256) : image(at + 21) = CByte(average \ 256)
     End Sub
 
     ''' <summary>Diagnostic report 15: the tester's readings and the keys held.</summary>

@@ -82,7 +82,7 @@ Public Class ConnectionTests
         NewTester()
         RunForm(Sub(form)
                     Assert.Equal({"4 BARLEY False", "1 CORN True", "6 OATS True", "3 SOYBEANS True", "2 WHEAT True"}, GrainRows(form))
-                    ' Slot 1: scale 560, high (300 - 50) / 10 = 25, percentage 15.5.
+                    ' Slot 1: times tested 560, calibration (300 - 50) / 10 = 25, average 15.5.
                     Dim corn As DataGridViewRow = form.DataGridView_Grain.Rows(1)
                     Assert.Equal({"560", "25", "15.5%"}, {corn.Cells(3).Value, corn.Cells(4).Value, corn.Cells(5).Value})
                 End Sub)
